@@ -386,7 +386,7 @@ Class MainWindow
     End Sub
 
 
-    Private Sub MainWindow_Loaded(sender As Object, e As Windows.RoutedEventArgs) Handles Me.Loaded
+    Private Sub MainWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' This restores the window after Initialized set it to Minimized.
         WindowState = WindowState.Normal
     End Sub
