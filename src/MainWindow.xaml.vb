@@ -21,6 +21,7 @@ Class MainWindow
     Public MY_SCREENSHOT As String
 
     Private Sub MainWindow_MouseDown(sender As Object, e As MouseButtonEventArgs) Handles Me.MouseDown
+        If e.ChangedButton = MouseButton.Left Then DragMove()
     End Sub
 
     Private Sub MainWindow_Initialized(sender As Object, e As EventArgs) Handles Me.Initialized
