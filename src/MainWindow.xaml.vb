@@ -35,15 +35,15 @@ Class MainWindow
             '   UPDATE UI 
             WindowState = WindowState.Minimized
 
-            ' Both jobs run on pool threads. Each one touches controls only through
-            ' Dispatcher.Invoke.
-            ThreadPool.QueueUserWorkItem(Sub() makeFrostyGlass())
-            ThreadPool.QueueUserWorkItem(Sub() LoadFavicon())
-
             '   GET INPUT ARGUMENTS
             INPUT_ARGS = Environment.GetCommandLineArgs
             '   TRY TO PARSE
             TryToGetAgruments()
+
+            ' Both jobs run on pool threads. Each one touches controls only through
+            ' Dispatcher.Invoke.
+            ThreadPool.QueueUserWorkItem(Sub() makeFrostyGlass())
+            ThreadPool.QueueUserWorkItem(Sub() LoadFavicon())
 
             '   DO NOT DISPLAY ANYTHING IN THE SEARCH BOX
             searchInput.Text = ""
