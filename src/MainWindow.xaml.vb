@@ -419,7 +419,7 @@ Class MainWindow
     Public Sub executeURL()
         Try
             '   BUILD URL
-            Dim gotourl = Replace(MY_URL, "%MYSEARCH%", searchInput.Text)
+            Dim gotourl = Replace(MY_URL, "%MYSEARCH%", Uri.EscapeDataString(searchInput.Text))
 
             '   EXECUTE URL
             If MY_BROWSER = "default" Then
