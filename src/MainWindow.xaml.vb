@@ -377,7 +377,8 @@ Class MainWindow
             ' match Width and Height in the XAML.
             Dim movePositionX As Integer = ((centerScreenX - WindowsWidth) \ 2)
             Dim movePositionY As Integer = ((centerScreenY - WindowsHeight) \ 2)
-            Dim shadow_color As UInteger = 20
+            ' 21 = SWP_NOSIZE (1) Or SWP_NOZORDER (4) Or SWP_NOACTIVATE (16): the window is only moved.
+            Dim shadow_color As UInteger = 21
             SetWindowPos(windowHandle, IntPtr.Zero, movePositionX, movePositionY, 0, 0, shadow_color)
             checkURL()
         Catch ex As Exception
