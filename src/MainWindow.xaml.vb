@@ -443,7 +443,8 @@ Class MainWindow
 
     Public Sub EXECUTE_CUSTOM(EXECUTE As String, PARAMETER As String)
         Try
-            Process.Start(EXECUTE, PARAMETER)
+            ' Through the shell, a browser not on the PATH is found by its registered name, e.g. firefox.
+            Process.Start(New ProcessStartInfo(EXECUTE, PARAMETER) With {.UseShellExecute = True})
         Catch ex As Exception
             MsgBox(ex.Message, vbCritical, "DYNAMIC SEARCH ISLAND | GARTEVO")
             Application.Current.Shutdown()
