@@ -28,8 +28,9 @@ Class MainWindow
         Try
 
             '   There is no URL
-            If Environment.GetCommandLineArgs()(1) = "FIRSTBOOT" Then
+            If Environment.GetCommandLineArgs().ElementAtOrDefault(1) = "FIRSTBOOT" Then
                 Application.Current.Shutdown()
+                Return
             End If
 
             '   UPDATE UI 
@@ -114,7 +115,7 @@ Class MainWindow
 
     Public Enum AccentState As Integer
         ACCENT_DISABLED = 0
-        ACCENT_ENABLE_GRADIENT = 0
+        ACCENT_ENABLE_GRADIENT = 1
         ACCENT_ENABLE_TRANSPARENTGRADIENT = 2
         ACCENT_ENABLE_BLURBEHIND = 3
         ACCENT_INVALID_STATE = 4
@@ -236,6 +237,7 @@ Class MainWindow
                                          screenshotImage.Source = bitmapI
 
                                      End Sub))
+        screenshot.Dispose()
 
     End Sub
 
@@ -494,7 +496,7 @@ Class MainWindow
     End Sub
 
     Const GWL_STYLE As Integer = -16
-    Const WS_BORDER As Integer = 30
+    Const WS_BORDER As Integer = &H800000
     Const WS_THICKFRAME As Integer = &H40000
     Const WS_MINIMIZE As Integer = &H20000000
     Const WS_MAXIMIZE As Integer = &H1000000
