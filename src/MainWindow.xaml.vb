@@ -39,7 +39,7 @@ Class MainWindow
             '   GET INPUT ARGUMENTS
             INPUT_ARGS = Environment.GetCommandLineArgs
             '   TRY TO PARSE
-            TryToGetAgruments()
+            TryToGetArguments()
 
             ' Both jobs run on pool threads. Each one touches controls only through
             ' Dispatcher.Invoke.
@@ -73,7 +73,7 @@ Class MainWindow
         End Try
     End Sub
 
-    Private Sub TryToGetAgruments()
+    Private Sub TryToGetArguments()
         '   SET URL 
         Try
 
