@@ -370,18 +370,18 @@ Class MainWindow
 
             Dim windowHandle As IntPtr = New WindowInteropHelper(Me).Handle
 
-            Dim centerScreenX As Integer = GetSystemMetrics(SM_CXSCREEN)
-            Dim centerScreenY As Integer = GetSystemMetrics(SM_CYSCREEN)
-            Dim WindowsWidth As Integer = 1000
-            Dim WindowsHeight As Integer = 240
+            Dim screenWidth As Integer = GetSystemMetrics(SM_CXSCREEN)
+            Dim screenHeight As Integer = GetSystemMetrics(SM_CYSCREEN)
+            Dim windowWidth As Integer = 1000
+            Dim windowHeight As Integer = 240
             ' The window is centred on the primary screen in pixels. For a 1920x1080 screen this
             ' gives (1920-1000)\2 = 460 and (1080-240)\2 = 420. The numbers 1000 and 240 must
             ' match Width and Height in the XAML.
-            Dim movePositionX As Integer = ((centerScreenX - WindowsWidth) \ 2)
-            Dim movePositionY As Integer = ((centerScreenY - WindowsHeight) \ 2)
+            Dim movePositionX As Integer = ((screenWidth - windowWidth) \ 2)
+            Dim movePositionY As Integer = ((screenHeight - windowHeight) \ 2)
             ' 21 = SWP_NOSIZE (1) Or SWP_NOZORDER (4) Or SWP_NOACTIVATE (16): the window is only moved.
-            Dim shadow_color As UInteger = 21
-            SetWindowPos(windowHandle, IntPtr.Zero, movePositionX, movePositionY, 0, 0, shadow_color)
+            Dim positionFlags As UInteger = 21
+            SetWindowPos(windowHandle, IntPtr.Zero, movePositionX, movePositionY, 0, 0, positionFlags)
             checkURL()
         Catch ex As Exception
             MsgBox(ex.Message, vbCritical, "DYNAMIC SEARCH ISLAND | GARTEVO")
