@@ -325,16 +325,14 @@ Class MainWindow
 
         If MY_THEME = "dark" Then
             Dim bgCOLOR As String = "#0F1823"
-            Dim frameCOLOR As String = "#E4E4E7"
-            ' In this branch the variable names do not match their roles. frameCOLOR colours the
-            ' text and fgTextColor colours the frame.
-            Dim fgTextColor As String = "#0F1823"
+            Dim frameCOLOR As String = "#0F1823"
+            Dim fgTextColor As String = "#E4E4E7"
             '   palette.primary.foreground
-            searchInput.Foreground = New BrushConverter().ConvertFromString(frameCOLOR)
+            searchInput.Foreground = New BrushConverter().ConvertFromString(fgTextColor)
 
 
             '   palette.primary.main
-            domainName.Foreground = New BrushConverter().ConvertFromString(frameCOLOR)
+            domainName.Foreground = New BrushConverter().ConvertFromString(fgTextColor)
 
 
             '   border
@@ -342,7 +340,7 @@ Class MainWindow
 
 
             '   MAIN APP
-            glassFrame.Background = New BrushConverter().ConvertFromString(fgTextColor)
+            glassFrame.Background = New BrushConverter().ConvertFromString(frameCOLOR)
 
             glassFrame.Opacity = 0.5
             searchBackground.Opacity = 0.9
