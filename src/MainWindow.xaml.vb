@@ -215,19 +215,19 @@ Class MainWindow
 
 
 
-                                         Using borderStream As New MemoryStream
+                                         Using screenshotStream As New MemoryStream
                                              ' The screenshot is encoded to PNG inside
                                              ' Dispatcher.Invoke, so the image is built on the UI
                                              ' thread.
-                                             screenshot.Save(borderStream, ImageFormat.Png)
+                                             screenshot.Save(screenshotStream, ImageFormat.Png)
                                              ' Save leaves the stream positioned at its end.
                                              ' Rewinding it lets the decoder read from the first
                                              ' byte.
-                                             borderStream.Seek(0, SeekOrigin.Begin)
+                                             screenshotStream.Seek(0, SeekOrigin.Begin)
                                              bitmapI.BeginInit()
-                                             bitmapI.StreamSource = borderStream
+                                             bitmapI.StreamSource = screenshotStream
                                              ' OnLoad decodes the image immediately. Without it,
-                                             ' the image would read from borderStream after End
+                                             ' the image would read from screenshotStream after End
                                              ' Using has disposed it.
                                              bitmapI.CacheOption = BitmapCacheOption.OnLoad
                                              bitmapI.EndInit()
