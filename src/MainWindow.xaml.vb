@@ -276,8 +276,7 @@ Class MainWindow
 
             ' ignore a leading www** only if it has a following part'
             ' [ie. the m in www.m.mysite.com] '
-            Dim regex As System.Text.RegularExpressions.Regex =
-            New System.Text.RegularExpressions.Regex("^(www\d*\.)?", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+            Dim regex As New Regex("^(www\d*\.)?", RegexOptions.IgnoreCase)
             url = regex.Replace(url, "")
             Return url
         Catch ex As Exception
