@@ -247,9 +247,6 @@ Class MainWindow
     Public Shared Function getDomainName(url As String) As String
         Try
 
-
-            Dim domainString As String = String.Empty
-
             ' pull out the domain name from the
             ' url by stripping off the www.'
             ' and removing trailing arguments'
@@ -286,8 +283,6 @@ Class MainWindow
 
 
     Private Sub setColorTheme()
-        Dim _colorC As New System.Drawing.ColorConverter
-
         SearchIconLight.Visibility = Visibility.Hidden
         SearchIconDark.Visibility = Visibility.Hidden
 
@@ -555,16 +550,13 @@ Class MainWindow
                 Dim scanner As New Scanner()
                 ' Scan and pick best icon
                 For Each scan As ScanResult In scanner.Scan(uri)
-                    Dim expectedSize = scan.ExpectedSize
-                    Dim location = scan.Location
-
                     Dispatcher.Invoke(New Action(Sub()
                                                      Dim bitmap As New BitmapImage
                                                      bitmap.BeginInit()
                                                      bitmap.CacheOption = BitmapCacheOption.OnLoad
                                                      ' The image is loaded from the scanned remote
                                                      ' location itself.
-                                                     bitmap.UriSource = New Uri(location.AbsoluteUri)
+                                                     bitmap.UriSource = scan.Location
                                                      bitmap.EndInit()
                                                      FaviconImage.Source = bitmap
                                                      SearchIconLight.Visibility = Visibility.Hidden

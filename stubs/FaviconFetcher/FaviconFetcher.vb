@@ -25,8 +25,6 @@ End Class
 Public Class ScanResult
     '   ABSOLUTE ADDRESS OF A CANDIDATE ICON
     Public Property Location As Uri
-    '   SIZE FROM THE LINK'S sizes ATTRIBUTE, Nothing WHERE NONE IS GIVEN
-    Public Property ExpectedSize As IconSize
 End Class
 
 Public Class IconImage
@@ -60,12 +58,7 @@ Public Class Scanner
                 Dim rel As String = GetAttribute(link.Value, "rel")
                 Dim href As String = GetAttribute(link.Value, "href")
                 If rel Is Nothing OrElse href Is Nothing OrElse Not Regex.IsMatch(rel, "\bicon\b", RegexOptions.IgnoreCase) Then Continue For
-                Dim result As New ScanResult With {.Location = New Uri(uri, WebUtility.HtmlDecode(href))}
-                Dim size As Match = Regex.Match(If(GetAttribute(link.Value, "sizes"), ""), "^(\d+)x(\d+)", RegexOptions.IgnoreCase)
-                If size.Success Then
-                    result.ExpectedSize = New IconSize(CInt(size.Groups(1).Value), CInt(size.Groups(2).Value))
-                End If
-                results.Add(result)
+                results.Add(New ScanResult With {.Location = New Uri(uri, WebUtility.HtmlDecode(href))})
             Next
         Catch ex As Exception
             '   A PAGE THAT CAN'T BE READ STILL GIVES /favicon.ico
